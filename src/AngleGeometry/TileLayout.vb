@@ -1,5 +1,5 @@
 Imports System.Collections.ObjectModel
-Imports PELREDEX_AutoCAD
+Imports JTBW_AutoCAD
 Imports StringData
 
 Namespace AngleGeometry
@@ -1702,16 +1702,16 @@ Friend Class TileLayout
     Private Sub AdjustLastStone()
 
         Dim LastStone As BribeVo.FlagStone = PlacedStonesInField.Last
+        Dim Covered As Double = Math.Abs(PlacedTiles(0).TopY - LastStone.BotY)
         FieldStones_Lib.Remove(LastStone)
         PlacedStonesInField.Remove(LastStone)
 
-        Dim Covered As Double = Math.Abs(PlacedTiles(0).TopY - LastStone.BotY)
         Dim Trigger As Boolean
 
         For Each Stone In StoneTypes
             If Stone.Height < LastStone.Height AndAlso Covered - LastStone.Height + Stone.Height > Tolerance Then
                 Dim Smaller As BribeVo.FlagStone = Stone.Clone(Me)
-                Smaller.TopY = PlacedStonesInField.Last.BotY
+                Smaller.TopY = LastStone.TopY
                 Trigger = False
                 If TryPlace(Smaller, Nothing, False, Trigger) Then
                     PlacedStonesInField.Add(Smaller)

@@ -185,7 +185,7 @@ Public Class md_Commands
                 Dim curwid As Double = extents.MaxPoint.X - extents.MinPoint.X   'Width
                 ' Extents are multiplied by 12 below, matching the divide-by-12 in
                 ' FlagStone.Scale12.
-                Dim maxHeight As Double, maxWidth As Double
+                Dim maxHeight As Double = 0, maxWidth As Double = 0
                 If curlen > maxHeight Then maxHeight = curlen
                 If curwid > maxWidth Then maxWidth = curwid
                 Dim layout As New AngleGeometry.TileLayout(maxWidth * 12.0#, maxHeight * 12.0#, ListAvail, True)
