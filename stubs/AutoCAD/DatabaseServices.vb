@@ -107,7 +107,6 @@ Public Class Transaction
             Next
         End If
         _created.Clear()
-        _committed = True
     End Sub
 End Class
 

@@ -119,9 +119,12 @@ Public Class Editor
         Using trans As New Transaction(_database)
             Dim space As BlockTableRecord = trans.GetObject(_database.CurrentSpaceId, OpenMode.ForRead)
             For Each word As String In answer.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                ' A word that is not a handle parses to 0, the null handle, which no entity has.
                 Dim handle As Long
+                Long.TryParse(word, Globalization.NumberStyles.HexNumber, Nothing, handle)
+                Dim all As Boolean = word.ToUpperInvariant() = "ALL"
                 For Each id As ObjectId In space
-                    If word.ToUpperInvariant() = "ALL" OrElse (Long.TryParse(word, Globalization.NumberStyles.HexNumber, Nothing, handle) AndAlso handle = id.Handle) Then
+                    If all OrElse handle = id.Handle Then
                         Dim entity As Entity = trans.GetObject(id, OpenMode.ForRead)
                         If (allowed.Count = 0 OrElse allowed.Contains(entity.DxfName)) AndAlso Not picked.Contains(id) Then picked.Add(id)
                     End If
