@@ -21,7 +21,10 @@ Public Class LayoutTests
     Public Sub EachOutlineGetsALayoutSizedToItself()
         Dim big As ObjectId = AddOutline(0, 0, 8, 0, 8, 4, 0, 4)
         Dim small As ObjectId = AddOutline(20, 0, 22, 0, 22, 2, 20, 2)
-        Dim session As Session = Run("", Sub() CallPrivate("LayoutEach", Pick(big, small), AngleGeometry.TileLayout.StandardTiles.ToList()))
+        Dim picked As List(Of BribeVo.FlagStone) = AngleGeometry.TileLayout.StandardTiles.ToList()
+        Dim session As Session = Run("", Sub() CallPrivate("LayoutEach", Pick(big, small), picked))
+        ' Each outline's layout starts from the picked tiles, and the list handed in stays as it was.
+        Assert.Equal(AngleGeometry.TileLayout.StandardTiles, picked)
         Dim tiles As List(Of Polyline) = EntitiesAfter(small.Handle).OfType(Of Polyline)().ToList()
         ' The largest tile is 3 ft a side.
         For Each tile As Polyline In tiles

@@ -188,7 +188,7 @@ Public Class md_Commands
                 Dim maxHeight As Double = 0, maxWidth As Double = 0
                 If curlen > maxHeight Then maxHeight = curlen
                 If curwid > maxWidth Then maxWidth = curwid
-                Dim layout As New AngleGeometry.TileLayout(maxWidth * 12.0#, maxHeight * 12.0#, ListAvail, True)
+                Dim layout As New AngleGeometry.TileLayout(maxWidth * 12.0#, maxHeight * 12.0#, New System.Collections.Generic.List(Of FlagStone)(ListAvail), True)
                 AngleGeometry.TileLayout.SharedTiles = Nothing
                 layout.Generate(CancelFlag)
                 If CancelFlag Then Exit For
