@@ -39,10 +39,22 @@ Public Class LayoutTests
         Assert.Equal(tiles.Count, ReportedCounts(session.Output).Values.Sum())
     End Sub
 
+    ' An old-style heavy 2D polyline, as DXF group 0 names it.
+    Private Class HeavyPolyline
+        Inherits Entity
+        Public Overrides ReadOnly Property DxfName As String
+            Get
+                Return "POLYLINE"
+            End Get
+        End Property
+    End Class
+
     <Fact>
     Public Sub OneLayoutForAllLeavesTheNotchOfAnLEmpty()
+        ' A heavy polyline picked with the outline is left out of the selection.
+        Dim heavy As ObjectId = AddEntity(New HeavyPolyline())
         Dim notched As ObjectId = AddOutline(40, 0, 46, 0, 46, 3, 43, 3, 43, 6, 40, 6)
-        Dim session As Session = Run("", Sub() CallPrivate("LayoutCombined", Pick(notched), AngleGeometry.TileLayout.StandardTiles.ToList()))
+        Dim session As Session = Run("", Sub() CallPrivate("LayoutCombined", Pick(heavy, notched), AngleGeometry.TileLayout.StandardTiles.ToList()))
         Dim tiles As List(Of Polyline) = EntitiesAfter(notched.Handle).OfType(Of Polyline)().ToList()
         Assert.NotEmpty(tiles)
         Assert.DoesNotContain(tiles, Function(t) t.GeometricExtents.MinPoint.X > 43.001 AndAlso t.GeometricExtents.MinPoint.Y > 3.001)
@@ -70,5 +82,9 @@ Public Class LayoutTests
         Dim session As Session = Run("", Sub() layout.Generate(False))
         Assert.Empty(session.Captions)
         Assert.Equal(1, layout.PlacedTiles.Count)
+        ' A layout not yet generated takes over the generated one.
+        Dim copy As New AngleGeometry.TileLayout(24, 24, New List(Of BribeVo.FlagStone) From {New BribeVo.FlagStone(36, 36, 0, Nothing)}, True)
+        copy.CopyFrom(layout)
+        Assert.Equal(layout.PlacedTiles, copy.PlacedTiles)
     End Sub
 End Class

@@ -31,6 +31,22 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub AnEdgeFillLaysNoStoneUnderOneOfItsSize()
+        ' A row 12 high to close from x = 0 to the edge at 30, under two stones that meet it at its
+        ' corners, the right one 18 x 12: of 12 + 18 and 18 + 12, only 18 + 12 keeps the sizes apart.
+        Dim layout As New AngleGeometry.TileLayout(72, 72, New List(Of FlagStone) From {New FlagStone(12, 12, 0, Nothing), New FlagStone(18, 12, 0, Nothing)}, False)
+        Dim row As FlagStone = Tile(12, 12, 0, -12), above As FlagStone = Tile(18, 12, 12, 0)
+        For Each stone As FlagStone In {Tile(12, 12, -12, 0), above, row}
+            layout.TryPlace(stone, Nothing, True)
+        Next
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        GetType(AngleGeometry.TileLayout).GetField("PlacedStonesInField", flags).SetValue(layout, New List(Of FlagStone) From {row})
+        Assert.True(CBool(GetType(AngleGeometry.TileLayout).GetMethod("FillToEdge", flags).Invoke(layout, {row, False})))
+        Assert.Equal(30, layout.PlacedTiles.Last.BotX)
+        Assert.NotEqual(above.Size, layout.PlacedTiles.Last.Size)
+    End Sub
+
+    <Fact>
     Public Sub AnglesAroundAnOutlineSumToAFullTurnOnlyInside()
         ' An L: 6 x 6 with the 3 x 3 corner at the top right cut out, and its first vertex repeated.
         Dim outline As New List(Of Point3d) From {New Point3d(0, 0, 0), New Point3d(6, 0, 0), New Point3d(6, 3, 0), New Point3d(3, 3, 0),

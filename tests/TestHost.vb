@@ -66,13 +66,17 @@ Friend Module TestHost
         For i As Integer = 0 To xy.Length - 1 Step 2
             outline.AddVertexAt(outline.NumberOfVertices, New Point2d(xy(i), xy(i + 1)), 0, 0, 0)
         Next
+        Return AddEntity(outline)
+    End Function
+
+    Function AddEntity(ByVal entity As Entity) As ObjectId
         Dim db As Database = JTBW_AutoCAD.Commons1.ThisDatabase()
         Using trans As New Transaction(db)
-            CType(trans.GetObject(db.CurrentSpaceId, OpenMode.ForWrite), BlockTableRecord).AppendEntity(outline)
-            trans.AddNewlyCreatedDBObject(outline, True)
+            CType(trans.GetObject(db.CurrentSpaceId, OpenMode.ForWrite), BlockTableRecord).AppendEntity(entity)
+            trans.AddNewlyCreatedDBObject(entity, True)
             trans.Commit()
         End Using
-        Return outline.ObjectId
+        Return entity.ObjectId
     End Function
 
     ' The entities of the drawing whose handle is above the one given, in the order drawn.

@@ -32,6 +32,8 @@ Module AngleMath
 
         'determine angle direction (normal vector, clockwise normal vector compare)
         Dim nom As New Vector3d(v1.Y * v2.Z - v1.Z * v2.Y, v1.Z * v2.X - v1.X * v2.Z, v1.X * v2.Y - v1.Y * v2.X) 'normal vector
+        ' Parallel or opposite vectors have no normal, and the angle keeps its positive sign.
+        If nom.Length = 0 Then Return Angle
         nom = nom.MultiplyBy(1 / nom.Length)
         ' A normal pointing against um means a clockwise, negative turn.
         If nom.GetAngleTo(um.Value) > PI / 2 Then Angle = -Angle

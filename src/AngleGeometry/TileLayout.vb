@@ -419,7 +419,7 @@ Friend Class TileLayout
         Next
 
         Local1l.Sort(New TopYComparer)
-        ' Both lists are sorted by TopX descending, so First is the rightmost stone. The left list
+        ' Both lists are sorted by TopX ascending, so First is the leftmost stone. The left list
         ' is sorted by TopY descending.
         Local1r.Sort(New TopXComparer)
         Local1p.Sort(New TopXComparer)
@@ -455,8 +455,8 @@ Friend Class TileLayout
     End Sub
 
     ''' <summary>
-    ''' Backtracks one snapshot at a time until about as many stones as the front holds are gone,
-    ''' the library is empty, or only the first snapshot remains.
+    ''' Backtracks one snapshot at a time until about as many stones as the front holds, or at
+    ''' random twice as many, are gone, the library is empty, or only the first snapshot remains.
     ''' </summary>
     Friend Sub OptimizeLayout()
 
@@ -466,7 +466,7 @@ Friend Class TileLayout
         Dim CounterL As Integer = FieldStones_Lib.Count
         Dim CounterJ As Integer = 0
         Rnd1 = New Random
-        Dim RndMul As Integer = Rnd1.Next(1, 2)
+        Dim RndMul As Integer = Rnd1.Next(1, 3)
 
         CounterS = CounterS * RndMul
 
@@ -685,7 +685,7 @@ Friend Class TileLayout
             ' Three or fewer options keep their order.
             If Options.Count > 3 Then
                 Do
-                    Index = Rnd1.Next(0, Options.Count - 1)
+                    Index = Rnd1.Next(0, Options.Count)
                     Shuffled.Add(Options(Index))
                     Options.RemoveAt(Index)
                 Loop While Options.Count <> 0
@@ -710,7 +710,7 @@ Friend Class TileLayout
 
         If NewOptions.Count > 3 Then
             Do
-                PawnCnt = Rnd1.Next(0, NewOptions.Count - 1)
+                PawnCnt = Rnd1.Next(0, NewOptions.Count)
                 ListItemsX.Add(NewOptions(PawnCnt))
                 NewOptions.RemoveAt(PawnCnt)
             Loop While NewOptions.Count <> 0
@@ -1588,7 +1588,7 @@ Friend Class TileLayout
 
         If Rnd1 Is Nothing Then Rnd1 = New Random
 
-        Dim counter1 As Integer = Rnd1.Next(0, StoneTypes.Count - 1)
+        Dim counter1 As Integer = Rnd1.Next(0, StoneTypes.Count)
 
         Return StoneTypes(counter1).Clone(Me)
 
@@ -1631,7 +1631,7 @@ Friend Class TileLayout
 
                 ' Offsets step by 6 from -12. Xq = 12 \ 6 = 2 and Next(0, 2) yields 0 or 1, so
                 ' TopX is -12 or -6. Each offset is tried once; when both fail, the column ends
-                ' with a message and no snapshot is recorded.
+                ' with a message.
                 Dim XTop As Double = -12
                 Dim Xq As Integer = CInt(-XTop \ 6)
                 Dim XDummy As Integer
@@ -1652,7 +1652,7 @@ Friend Class TileLayout
                         XRelevant.Add(XDummy)
                         If XRelevant.Count = Xq Then
                             BribeVo.md_Commands.MessageBoxShow(StringTable.GetString37())
-                            Return
+                            Exit Do
                         End If
 
                     End If
@@ -1854,7 +1854,7 @@ Friend Class TileLayout
 
         StoneTypes.Clear()
         FieldStones_Lib.Clear()
-        PlacedStonesInField.Clear()
+        PlacedStonesInField = New List(Of BribeVo.FlagStone)
 
         For Each Stone In Source.AvailableTiles
             StoneTypes.Add(Stone)
@@ -1973,7 +1973,7 @@ Friend Class TileLayout
     End Class
 
     ''' <summary>
-    ''' Descending TopX, so the rightmost stone comes first.
+    ''' Ascending TopX, so the leftmost stone comes first.
     ''' </summary>
     Private Class TopXComparer
         Inherits Comparer(Of BribeVo.FlagStone)
@@ -1982,11 +1982,11 @@ Friend Class TileLayout
 
             If x.TopX < y.TopX Then
 
-                Return 1
+                Return -1
 
             ElseIf x.TopX > y.TopX Then
 
-                Return -1
+                Return 1
 
             Else
 

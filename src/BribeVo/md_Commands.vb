@@ -95,8 +95,8 @@ Public Class md_Commands
     End Sub
     Private Shared Function SelectClosedPolylines(Optional ByVal Msg As String = "") As PromptSelectionResult
         Dim PsOptions As New PromptSelectionOptions
-        ' DXF group 0 filters by entity type, accepting both heavy and lightweight polylines.
-        Dim filterValue As New Autodesk.AutoCAD.DatabaseServices.TypedValue(0, "POLYLINE,LWPOLYLINE")
+        ' DXF group 0 filters by entity type, accepting lightweight polylines only.
+        Dim filterValue As New Autodesk.AutoCAD.DatabaseServices.TypedValue(0, "LWPOLYLINE")
         Dim SelFilter As New Autodesk.AutoCAD.EditorInput.SelectionFilter(New TypedValue() {filterValue})
         If Msg = Commons1.str_GetString_defaultFlag Then Msg = My.Resources.str_SelectClosedPoly
         PsOptions.MessageForAdding = Msg
@@ -322,10 +322,10 @@ Public Class md_Commands
         Dim lineNum As Integer = multiLeaderPrim1.AddLeaderLine(lNum)
         Dim landingPoint2d As Point3d = AngleGeometry.AngleMath.WeightedMidpoint(Tmp1, Tmp2, 1)
         landingPoint2d = New Point3d(landingPoint2d.X + PrimText.Height, landingPoint2d.Y, 0)
-        multiLeaderPrim1.LeaderLineType = LeaderType.StraightLeader
         ' Called before the overrides below, since it resets these properties to database
         ' defaults.
         multiLeaderPrim1.SetDatabaseDefaults()
+        multiLeaderPrim1.LeaderLineType = LeaderType.StraightLeader
         multiLeaderPrim1.DoglegLength = 0.0#
         multiLeaderPrim1.TextAttachmentType = TextAttachmentType.AttachmentMiddle
         multiLeaderPrim1.ArrowSize = 0.0#
