@@ -87,4 +87,31 @@ Public Class LayoutTests
         copy.CopyFrom(layout)
         Assert.Equal(layout.PlacedTiles, copy.PlacedTiles)
     End Sub
+
+    <Fact>
+    Public Sub AColumnWhoseOffsetsBothFailKeepsItsSnapshot()
+        ' Four stones 24 wide laid at one offset under each other leave no offset for a stone 6 in
+        ' narrower or wider: either one lines up a staircase. Picked are the sizes with a 24 in side,
+        ' for a 6 x 20 ft field laid out for all outlines at once.
+        Dim picked As List(Of BribeVo.FlagStone) = AngleGeometry.TileLayout.StandardTiles.Where(Function(t) t.Width = 24 OrElse t.Height = 24).ToList()
+        Dim assign As Reflection.MethodInfo = GetType(AngleGeometry.TileLayout).GetMethod("RandomAssignment", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim layout As AngleGeometry.TileLayout = Nothing, failed As Boolean = False
+        Dim watch As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+        Run("", Sub()
+                    Do
+                        layout = New AngleGeometry.TileLayout(72, 240, New List(Of BribeVo.FlagStone)(picked), False)
+                        assign.Invoke(layout, Nothing)
+                    Loop Until failed OrElse watch.Elapsed.TotalSeconds > 60
+                End Sub, Sub(box)
+                             failed = True
+                             Click(box, "OK")
+                         End Sub)
+        Assert.True(failed)
+        ' The column ends there, with its last top still inside the field, and keeps its snapshot:
+        ' going back to it leaves the column as it is.
+        Dim column As List(Of BribeVo.FlagStone) = layout.PlacedTiles.ToList()
+        Assert.InRange(column.First.TopY - column.Last.TopY, 0, 240)
+        layout.RestoreSnapshot()
+        Assert.Equal(column, layout.PlacedTiles)
+    End Sub
 End Class

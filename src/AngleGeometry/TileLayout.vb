@@ -1658,6 +1658,8 @@ Friend Class TileLayout
                     End If
                 Loop
 
+                If Not Ok Then Exit Do
+
             End If
 
             If Ok Then
