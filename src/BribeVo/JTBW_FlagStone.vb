@@ -105,13 +105,13 @@ Public Class FlagStone
     ''' Corner order is top-left, bottom-left, bottom-right, top-right, which is counter-clockwise
     ''' with Y up.
     ''' </summary>
-    Public Sub GetVetices(ByRef v1 As Autodesk.AutoCAD.Geometry.Point2d, ByRef v2 As Autodesk.AutoCAD.Geometry.Point2d, ByRef v3 As Autodesk.AutoCAD.Geometry.Point2d, ByRef v4 As Autodesk.AutoCAD.Geometry.Point2d)
+    Public Sub GetVertices(ByRef v1 As Autodesk.AutoCAD.Geometry.Point2d, ByRef v2 As Autodesk.AutoCAD.Geometry.Point2d, ByRef v3 As Autodesk.AutoCAD.Geometry.Point2d, ByRef v4 As Autodesk.AutoCAD.Geometry.Point2d)
         v1 = New Autodesk.AutoCAD.Geometry.Point2d(TopX, TopY)
         v2 = New Autodesk.AutoCAD.Geometry.Point2d(TopX, BotY)
         v3 = New Autodesk.AutoCAD.Geometry.Point2d(BotX, BotY)
         v4 = New Autodesk.AutoCAD.Geometry.Point2d(BotX, TopY)
     End Sub
-    Public Sub GetVetices(ByRef v1 As Autodesk.AutoCAD.Geometry.Point3d, ByRef v2 As Autodesk.AutoCAD.Geometry.Point3d, ByRef v3 As Autodesk.AutoCAD.Geometry.Point3d, ByRef v4 As Autodesk.AutoCAD.Geometry.Point3d)
+    Public Sub GetVertices(ByRef v1 As Autodesk.AutoCAD.Geometry.Point3d, ByRef v2 As Autodesk.AutoCAD.Geometry.Point3d, ByRef v3 As Autodesk.AutoCAD.Geometry.Point3d, ByRef v4 As Autodesk.AutoCAD.Geometry.Point3d)
         v1 = New Autodesk.AutoCAD.Geometry.Point3d(TopX, TopY, 0)
         v2 = New Autodesk.AutoCAD.Geometry.Point3d(TopX, BotY, 0)
         v3 = New Autodesk.AutoCAD.Geometry.Point3d(BotX, BotY, 0)

@@ -282,7 +282,7 @@ Public Class md_Commands
         ' Repeats the first vertex so the closing edge is part of the angle sum.
         point1 = Poly.GetPoint3dAt(0)
         list.Add(point1)
-        Tile.GetVetices(Top1, Top2, Bot2, Bot1)
+        Tile.GetVertices(Top1, Top2, Bot2, Bot1)
         For Each pt As Point3d In {Top1, Top2, Bot2, Bot1}
             If Math.Abs(AngleGeometry.AngleMath.SumSignedAngles(pt, list)) > (Math.PI) Then
                 Return True
@@ -293,7 +293,7 @@ Public Class md_Commands
     Private Shared Sub DrawTile(ByVal aa As FlagStone, ByVal ms As BlockTableRecord, ByVal trans As Transaction, ByVal Counter As Integer)
         Dim pt1 As Point2d, pt2 As Point2d, pt3 As Point2d, pt4 As Point2d
         Dim tempPoly As New Polyline
-        aa.GetVetices(pt1, pt2, pt3, pt4)
+        aa.GetVertices(pt1, pt2, pt3, pt4)
         tempPoly.AddVertexAt(0, pt1, 0, 0, 0)
         tempPoly.AddVertexAt(1, pt2, 0, 0, 0)
         tempPoly.AddVertexAt(2, pt3, 0, 0, 0)
@@ -307,7 +307,7 @@ Public Class md_Commands
         ' The new entity must be registered with the transaction, or it is not committed with it.
         trans.AddNewlyCreatedDBObject(tempPoly, True)
         Dim Tmp1 As Point3d, Tmp2 As Point3d, Tmp3 As Point3d, Tmp4 As Point3d
-        aa.GetVetices(Tmp1, Tmp2, Tmp3, Tmp4)
+        aa.GetVertices(Tmp1, Tmp2, Tmp3, Tmp4)
         Dim PrimText As MText = New MText()
 
         PrimText.Contents = aa.Size
