@@ -6,22 +6,22 @@ Namespace AngleGeometry
 Friend Class TileLayout
 
     Public Report As String
-    Private XLvalues As List(Of Integer)
-    Private FieldStones As List(Of List(Of BribeVo.FlagStone))
+    Private SnapshotCounts As List(Of Integer)
+    Private SnapshotFronts As List(Of List(Of BribeVo.FlagStone))
     Private InsertCounter As Integer = 1
     Private ComboCache As New Dictionary(Of Double, List(Of Object))
     Private ComboCacheOver As New Dictionary(Of Double, List(Of Object))
     Friend IsOverflow As Boolean
-    Private BlindSpotX As Double
-    Private BlindSpot As Double
-    Private Shared _fieldStonesOmega As List(Of BribeVo.FlagStone)
+    Private RightEdge As Double
+    Private ColumnBottom As Double
+    Private Shared _standardTiles As List(Of BribeVo.FlagStone)
     Private StoneTypes As New List(Of BribeVo.FlagStone)
     Private FieldHeight As Double
     Private FieldWidth As Double
     Private FieldStones_Lib As New List(Of BribeVo.FlagStone)
     Private ReservedIndexes As New List(Of Integer)
     Private PlacedStonesInField As List(Of BribeVo.FlagStone)
-    Private sDummyStringF As String = StringTable.GetString30()
+    Private CachedKey As String = StringTable.GetString30()
     Private Rnd1 As Random
     Friend Shared SharedTiles As List(Of BribeVo.FlagStone)
     Friend IsVertical As Boolean
@@ -44,12 +44,12 @@ Friend Class TileLayout
                 Dim lastIndex As Integer = -1
                 Dim ReturnCode As Integer
 
-                Dim LenghtInbalance As SearchMode = SearchMode.Default
+                Dim Mode As SearchMode = SearchMode.Default
 
                 ' Runs until the front has moved 60 past the field width.
                 Do While PBValue < MaxWidth + 60
 
-                    If Not Border(LenghtInbalance) Then
+                    If Not Border(Mode) Then
 
                         ' There are up to three backtracks. In an overflowing vertical layout,
                         ' each attempt first tries to close the right edge.
@@ -57,7 +57,7 @@ Friend Class TileLayout
 
                             Commons1.ThisEditor().WriteMessage(StringTable.GetString13())
 
-                            ReturnCode = ReCheckBorderP(False)
+                            ReturnCode = CloseRightEdge(False)
 
                             If ReturnCode = 0 Then
                                 Commons1.ThisEditor().WriteMessage(StringTable.GetString14())
@@ -86,12 +86,12 @@ Friend Class TileLayout
                             ' same stone object.
                             If lastIndexList IsNot Nothing AndAlso
                                     lastIndexList.Last() IsNot FieldStones_Lib.Last Then
-                                RevPat(lastIndexList)
+                                RestoreLibrary(lastIndexList)
                             End If
 
                             If IsVertical And IsOverflow Then
 
-                                ' RevPat empties the front, so it is rebuilt from stones with
+                                ' RestoreLibrary empties the front, so it is rebuilt from stones with
                                 ' nothing to their right.
                                 If PlacedStonesInField.Count = 0 Then
                                     Call RemoveCoveredTiles()
@@ -101,7 +101,7 @@ Friend Class TileLayout
 
                                 ' A final pass that accepts same-size pairs. Any width still
                                 ' missing is reported.
-                                If ReCheckBorderP(True) > 0 Then Report &= StringTable.GetString18()
+                                If CloseRightEdge(True) > 0 Then Report &= StringTable.GetString18()
 
                             Else
 
@@ -156,14 +156,14 @@ Friend Class TileLayout
 
     ''' <summary>
     ''' Clears the front and every snapshot. AddResetPoint must run before RestoreSnapshot is used
-    ''' again, because it reads XLvalues.Last.
+    ''' again, because it reads SnapshotCounts.Last.
     ''' </summary>
-    Private Sub RevPat(PrefField As List(Of BribeVo.FlagStone))
+    Private Sub RestoreLibrary(PrefField As List(Of BribeVo.FlagStone))
 
         FieldStones_Lib.Clear()
         PlacedStonesInField.Clear()
-        FieldStones.Clear()
-        XLvalues.Clear()
+        SnapshotFronts.Clear()
+        SnapshotCounts.Clear()
 
         For Each Block In PrefField
             FieldStones_Lib.Add(Block)
@@ -171,7 +171,7 @@ Friend Class TileLayout
 
     End Sub
 
-    Private Function ReCheckBorderP(Optional Last As Boolean = False) As Integer
+    Private Function CloseRightEdge(Optional Last As Boolean = False) As Integer
 
         Dim Missing As Integer = 0
 
@@ -185,7 +185,7 @@ Friend Class TileLayout
             Dim Candidate As BribeVo.FlagStone = Nothing
 
             For Each Stone In PlacedStonesInField
-                If Stone.BotX <> BlindSpotX AndAlso Stone.ColorCode <> 3 Then
+                If Stone.BotX <> RightEdge AndAlso Stone.ColorCode <> 3 Then
                     Candidate = Stone
                     Exit For
                 End If
@@ -197,7 +197,7 @@ Friend Class TileLayout
                 Candidate.ColorCode = 3
                 ' Sums each gap left open, rounded per row. Rows ending at 570 and 582 against an
                 ' edge of 600 give 30 + 18 = 48. Zero means the edge is closed.
-                Missing = CInt(Missing + Math.Abs(BlindSpotX - Candidate.BotX))
+                Missing = CInt(Missing + Math.Abs(RightEdge - Candidate.BotX))
             End If
         Loop
 
@@ -207,14 +207,14 @@ Friend Class TileLayout
 
     ''' <summary>
     ''' Replaces Stone with one or two stones of its height that span exactly from its left edge to
-    ''' BlindSpotX. A pair must differ in size unless AllowSame is set. With AllowSame, each
+    ''' RightEdge. A pair must differ in size unless AllowSame is set. With AllowSame, each
     ''' neighbour conflict is kept and only marked ColorCode 1.
     ''' </summary>
     Private Function FillToEdge(Stone As BribeVo.FlagStone, Optional AllowSame As Boolean = False) As Boolean
 
         ' A stone at TopX 552 with the edge at 600 leaves 48. That admits a single 48-wide type or
         ' pairs such as 18 + 30 and 30 + 18.
-        Dim Gap As Double = BlindSpotX - Stone.TopX
+        Dim Gap As Double = RightEdge - Stone.TopX
         Dim Options As New List(Of Object)
         Dim LeftList, AboveList, BelowList, Neighbours As List(Of BribeVo.FlagStone)
 
@@ -427,28 +427,28 @@ Friend Class TileLayout
     End Sub
 
     ''' <summary>
-    ''' A snapshot is the library count plus a copy of the front. XLvalues and FieldStones are
+    ''' A snapshot is the library count plus a copy of the front. SnapshotCounts and SnapshotFronts are
     ''' parallel and must change together. The library is not copied, so restoring relies on stones
     ''' only ever being appended.
     ''' </summary>
     Private Sub AddResetPoint(Optional Initial As Boolean = False)
 
-        If XLvalues Is Nothing Then
-            XLvalues = New List(Of Integer)
+        If SnapshotCounts Is Nothing Then
+            SnapshotCounts = New List(Of Integer)
         End If
 
-        If FieldStones Is Nothing Then
-            FieldStones = New List(Of List(Of BribeVo.FlagStone))
+        If SnapshotFronts Is Nothing Then
+            SnapshotFronts = New List(Of List(Of BribeVo.FlagStone))
         End If
 
-        XLvalues.Add(FieldStones_Lib.Count)
+        SnapshotCounts.Add(FieldStones_Lib.Count)
 
         Dim Restore As New List(Of BribeVo.FlagStone)
         For Each B As BribeVo.FlagStone In PlacedStonesInField
             Restore.Add(B)
         Next
 
-        FieldStones.Add(Restore)
+        SnapshotFronts.Add(Restore)
 
         InsertCounter += 1
 
@@ -472,7 +472,7 @@ Friend Class TileLayout
 
         Do
             Call RestoreSnapshot(False)
-            If FieldStones.Count <= 1 Then Exit Do
+            If SnapshotFronts.Count <= 1 Then Exit Do
 
             CounterJ += 1
 
@@ -484,17 +484,17 @@ Friend Class TileLayout
 
     Friend Sub RestoreSnapshot(Optional First As Boolean = True)
 
-        Dim LastSt As Integer = XLvalues.Last
+        Dim LastSt As Integer = SnapshotCounts.Last
 
         ' If nothing was placed since the last snapshot, First makes this a no-op. Otherwise that
         ' snapshot is dropped and the one before it restored. The first snapshot is never dropped.
         If LastSt = FieldStones_Lib.Count Then
-            If First OrElse FieldStones.Count = 1 Then Exit Sub
+            If First OrElse SnapshotFronts.Count = 1 Then Exit Sub
 
-            XLvalues.RemoveAt(XLvalues.Count - 1)
-            FieldStones.Remove(FieldStones.Last)
+            SnapshotCounts.RemoveAt(SnapshotCounts.Count - 1)
+            SnapshotFronts.Remove(SnapshotFronts.Last)
 
-            LastSt = XLvalues.Last
+            LastSt = SnapshotCounts.Last
         End If
 
         Do While FieldStones_Lib.Count > LastSt
@@ -503,7 +503,7 @@ Friend Class TileLayout
 
         PlacedStonesInField = New List(Of BribeVo.FlagStone)
 
-        For Each StoneI In FieldStones.Last
+        For Each StoneI In SnapshotFronts.Last
             PlacedStonesInField.Add(StoneI)
             If Not FieldStones_Lib.Contains(StoneI) Then
                 Commons1.ThisEditor().WriteMessage(StringTable.GetString24())
@@ -511,7 +511,7 @@ Friend Class TileLayout
         Next
 
         ' The right edge and overflow state are rebuilt from the restored front.
-        BlindSpotX = 0
+        RightEdge = 0
         IsOverflow = False
         RecalcRightEdge()
 
@@ -520,7 +520,7 @@ Friend Class TileLayout
     Private Sub RecalcRightEdge()
 
         For Each Stone In PlacedStonesInField
-            If Stone.BotX > BlindSpotX Then BlindSpotX = Stone.BotX
+            If Stone.BotX > RightEdge Then RightEdge = Stone.BotX
         Next
 
         BorderCalc()
@@ -530,9 +530,9 @@ Friend Class TileLayout
     ''' <summary>
     ''' Finds pockets: a stone whose right edge falls short of the one before it, then stones
     ''' sharing that edge, then a stone reaching further. Each pocket is filled with a stack by
-    ''' ProbeSize_X.
+    ''' FillPocket.
     ''' </summary>
-    Private Function Border(Optional EndCounter As SearchMode = SearchMode.Default) As Boolean
+    Private Function Border(Optional Mode As SearchMode = SearchMode.Default) As Boolean
 
         Dim XI1 As Integer = -1
         Dim FlagStone1 As BribeVo.FlagStone, FlagStone2a As BribeVo.FlagStone
@@ -585,9 +585,9 @@ Friend Class TileLayout
 
                     FoundStep = True
 
-                    If Not ProbeSize_X(FlagStone1, Local1, FlagStone2a) Then
+                    If Not FillPocket(FlagStone1, Local1, FlagStone2a) Then
                         AnyFailed = True
-                        If EndCounter = SearchMode.Strict Then Return False
+                        If Mode = SearchMode.Strict Then Return False
                     Else
                         AnyPlaced = True
                     End If
@@ -600,12 +600,12 @@ Friend Class TileLayout
 
         ' In Default mode, pockets that all failed count as none, so the ends of the front are
         ' tried instead.
-        If FoundStep AndAlso Not AnyPlaced AndAlso EndCounter = SearchMode.Default Then
+        If FoundStep AndAlso Not AnyPlaced AndAlso Mode = SearchMode.Default Then
             FoundStep = False
         End If
 
         If Not FoundStep Then
-            If Not OverFlow(False) Then
+            If Not FillEnds(False) Then
                 AnyFailed = True
             Else
                 AnyPlaced = True
@@ -614,7 +614,7 @@ Friend Class TileLayout
 
         ' Default returns whether anything was placed. The other modes return whether anything
         ' failed.
-        If EndCounter = SearchMode.Default Then
+        If Mode = SearchMode.Default Then
             Return AnyPlaced
         Else
             Return AnyFailed
@@ -741,7 +741,7 @@ Friend Class TileLayout
 
     End Function
 
-    Private Function ProbeSize_X(LeftNeighbor As BribeVo.FlagStone,
+    Private Function FillPocket(LeftNeighbor As BribeVo.FlagStone,
                                  CandidateOptionsX As List(Of BribeVo.FlagStone),
                                  RightNeighbor As BribeVo.FlagStone) As Boolean
 
@@ -930,7 +930,7 @@ Friend Class TileLayout
 
         ' Only vertical layouts switch to overflow, and within this class only RestoreSnapshot
         ' clears it.
-        If IsVertical And Not IsOverflow AndAlso BlindSpotX > MaxWidth Then IsOverflow = True
+        If IsVertical And Not IsOverflow AndAlso RightEdge > MaxWidth Then IsOverflow = True
 
     End Sub
 
@@ -939,7 +939,7 @@ Friend Class TileLayout
     ''' from the top while edges do not step back, and the second walks up from the bottom. Stones
     ''' passed over are dropped from the front.
     ''' </summary>
-    Private Function OverFlow(Optional ByVal Direction As Boolean = False) As Boolean
+    Private Function FillEnds(Optional ByVal Direction As Boolean = False) As Boolean
 
         Dim Result As Boolean
         Dim FlagStone1 As BribeVo.FlagStone, FlagStone2 As BribeVo.FlagStone
@@ -966,7 +966,7 @@ Friend Class TileLayout
 
                 Commons1.ThisEditor().WriteMessage(StringTable.GetString29())
                 ListW.Add(FlagStone2)
-                Result = ProbeSize_X(Nothing, ListW, Nothing)
+                Result = FillPocket(Nothing, ListW, Nothing)
                 Return Result
 
             End If
@@ -974,7 +974,7 @@ Friend Class TileLayout
             ' A top stack is filled against the stone after it only if its bottom lies below the
             ' first tile's top.
             If FlagStone1.BotY < PlacedTiles.First.TopY Then
-                Result = ProbeSize_X(Nothing, ListW, FlagStone2)
+                Result = FillPocket(Nothing, ListW, FlagStone2)
                 Exit For
             End If
 
@@ -1007,10 +1007,10 @@ Friend Class TileLayout
                 ' From the bottom, a stack is filled against the stone above it if the layout is
                 ' vertical or the stack's top lies within one field height of the first tile's
                 ' top.
-                If IsVertical OrElse FlagStone1.TopY > PlacedTiles.First.TopY - Tolerance Then
-                    ' Reversed to top-down order, which ProbeSize_X expects.
+                If IsVertical OrElse FlagStone1.TopY > PlacedTiles.First.TopY - MaxHeight Then
+                    ' Reversed to top-down order, which FillPocket expects.
                     ListW.Reverse()
-                    Result = ProbeSize_X(FlagStone2, ListW, Nothing)
+                    Result = FillPocket(FlagStone2, ListW, Nothing)
                     Exit For
                 End If
 
@@ -1065,22 +1065,22 @@ Friend Class TileLayout
         RecheckTrigger = False
 
         ' Once overflow has fixed the right edge, nothing may extend past it.
-        If IsOverflow AndAlso FlagStone1.BotX > BlindSpotX Then
+        If IsOverflow AndAlso FlagStone1.BotX > RightEdge Then
             Return False
         End If
 
         If OverFlowCB = False Then
 
-            If CheckBorderP(FlagStone1, TopStone, BotStone) = False Then Return False
+            If CheckVerticalNeighbors(FlagStone1, TopStone, BotStone) = False Then Return False
 
             ' For the first stone of a vertical column and for stones on the column's bottom line,
             ' only the adjacent stack end is compared by size. Elsewhere the full left-neighbour
             ' check runs.
             If IsVertical AndAlso TopStone Is Nothing Then
                 If Local1 IsNot Nothing AndAlso Local1(0).Size = FlagStone1.Size Then Return False
-            ElseIf IsVertical AndAlso FlagStone1.BotY = BlindSpot Then
+            ElseIf IsVertical AndAlso FlagStone1.BotY = ColumnBottom Then
                 If Local1 IsNot Nothing AndAlso Local1.Last.Size = FlagStone1.Size Then Return False
-            ElseIf CheckBorderP(FlagStone1, Local1, TopStone, BotStone) = False Then
+            ElseIf CheckLeftNeighbors(FlagStone1, Local1, TopStone, BotStone) = False Then
                 Return False
             End If
 
@@ -1091,7 +1091,7 @@ Friend Class TileLayout
         ' Library order is placement order. Snapshots cut it back by count.
         FieldStones_Lib.Add(FlagStone1)
 
-        If FlagStone1.BotX > BlindSpotX Then BlindSpotX = FlagStone1.BotX
+        If FlagStone1.BotX > RightEdge Then RightEdge = FlagStone1.BotX
 
         Call BorderCalc()
 
@@ -1099,7 +1099,7 @@ Friend Class TileLayout
 
     End Function
 
-    Private Function CheckBorderP(FlagStone1 As BribeVo.FlagStone,
+    Private Function CheckVerticalNeighbors(FlagStone1 As BribeVo.FlagStone,
                                   Optional ByRef Top As BribeVo.FlagStone = Nothing,
                                   Optional ByRef Bot As BribeVo.FlagStone = Nothing) As Boolean
 
@@ -1153,13 +1153,13 @@ Friend Class TileLayout
         If N1 = -1 And N2 = -1 Then Return True
 
         If Top1 IsNot Nothing Then
-            If Not just2W(FlagStone1, N1, -1) Then Return False
-            If just2W(FlagStone1, Top1) Then Return False
+            If Not NoStaircaseAlong(FlagStone1, N1, -1) Then Return False
+            If SameSizeAligned(FlagStone1, Top1) Then Return False
         End If
 
         If Bot1 IsNot Nothing Then
-            If Not just2W(FlagStone1, N2, 1) Then Return False
-            If just2W(FlagStone1, Bot1) Then Return False
+            If Not NoStaircaseAlong(FlagStone1, N2, 1) Then Return False
+            If SameSizeAligned(FlagStone1, Bot1) Then Return False
         End If
 
         ' Treats a bottom position as the mirror of a top position when their enum values are
@@ -1208,15 +1208,15 @@ Friend Class TileLayout
 
             ' Three five-stone windows put the new stone second, third and fourth. A staircase in
             ' any of them rejects it.
-            If I9 IsNot Nothing AndAlso just2W(Top1, FlagStone1, Bot1, I8, I9) Then
+            If I9 IsNot Nothing AndAlso IsStaircase(Top1, FlagStone1, Bot1, I8, I9) Then
                 Return False
             End If
 
-            If I8 IsNot Nothing AndAlso I6 IsNot Nothing AndAlso just2W(I6, Top1, FlagStone1, Bot1, I8) Then
+            If I8 IsNot Nothing AndAlso I6 IsNot Nothing AndAlso IsStaircase(I6, Top1, FlagStone1, Bot1, I8) Then
                 Return False
             End If
 
-            If I7 IsNot Nothing AndAlso just2W(I7, I6, Top1, FlagStone1, Bot1) Then
+            If I7 IsNot Nothing AndAlso IsStaircase(I7, I6, Top1, FlagStone1, Bot1) Then
                 Return False
             End If
 
@@ -1226,7 +1226,7 @@ Friend Class TileLayout
 
     End Function
 
-    Private Function just2W(ByVal R1 As BribeVo.FlagStone, ByVal R2 As BribeVo.FlagStone) As Boolean
+    Private Function SameSizeAligned(ByVal R1 As BribeVo.FlagStone, ByVal R2 As BribeVo.FlagStone) As Boolean
 
         If (R1.TopX = R2.TopX OrElse R1.BotX = R2.BotX) AndAlso
           R2.Size = R1.Size Then Return True
@@ -1240,7 +1240,7 @@ Friend Class TileLayout
     ''' True when they and R1 form no staircase. A read past either end of the front counts as no
     ''' staircase.
     ''' </summary>
-    Private Function just2W(ByVal R1 As BribeVo.FlagStone, ByVal iM As Integer, ByVal Multi As Integer) As Boolean
+    Private Function NoStaircaseAlong(ByVal R1 As BribeVo.FlagStone, ByVal iM As Integer, ByVal Multi As Integer) As Boolean
 
         Try
 
@@ -1248,7 +1248,7 @@ Friend Class TileLayout
             Dim R3_ As BribeVo.FlagStone = PlacedStonesInField.Item(iM + Multi)
             Dim R4_ As BribeVo.FlagStone = PlacedStonesInField.Item(iM + Multi * 2)
             Dim R5_ As BribeVo.FlagStone = PlacedStonesInField.Item(iM + Multi * 3)
-            Return Not just2W(R1, R0, R3_, R4_, R5_)
+            Return Not IsStaircase(R1, R0, R3_, R4_, R5_)
 
         Catch
 
@@ -1263,7 +1263,7 @@ Friend Class TileLayout
     ''' diagonal position. A direct stack (VerTop or VerBot) breaks the chain, and steps whose value
     ''' is 7 or -7 match any direction.
     ''' </summary>
-    Private Function just2W(ParamArray Stones() As BribeVo.FlagStone) As Boolean
+    Private Function IsStaircase(ParamArray Stones() As BribeVo.FlagStone) As Boolean
 
         Dim ListW As New List(Of BribeVo.FlagStone.TileRelativePosition)
 
@@ -1289,7 +1289,7 @@ Friend Class TileLayout
         ' edge, only left-leaning ones do.
         If Stones(0).TopX = 0 AndAlso IsVertical Then
             Test = {BribeVo.FlagStone.TileRelativePosition.Ver_TopRight, BribeVo.FlagStone.TileRelativePosition.Ver_BotRight}
-        ElseIf IsOverflow And Stones(0).BotX = BlindSpotX Then
+        ElseIf IsOverflow And Stones(0).BotX = RightEdge Then
             Test = {BribeVo.FlagStone.TileRelativePosition.Ver_TopLeft, BribeVo.FlagStone.TileRelativePosition.Ver_BotLeft}
         Else
             Test = {BribeVo.FlagStone.TileRelativePosition.Ver_TopLeft, BribeVo.FlagStone.TileRelativePosition.Ver_TopRight,
@@ -1309,7 +1309,7 @@ Friend Class TileLayout
 
     End Function
 
-    Private Function CheckBorderP(ByVal FlagStone1 As BribeVo.FlagStone,
+    Private Function CheckLeftNeighbors(ByVal FlagStone1 As BribeVo.FlagStone,
                                   ByVal Local1 As List(Of BribeVo.FlagStone),
                                   ByVal FlagStone2 As BribeVo.FlagStone,
                                   ByVal FlagStone2a As BribeVo.FlagStone) As Boolean
@@ -1383,7 +1383,7 @@ Friend Class TileLayout
 
     Private Shared Sub DefineBasicPieces()
 
-        _fieldStonesOmega = New List(Of BribeVo.FlagStone)
+        _standardTiles = New List(Of BribeVo.FlagStone)
 
         ' Rows are height, width. The FlagStone constructor takes width first, as the swap in New
         ' shows.
@@ -1400,7 +1400,7 @@ Friend Class TileLayout
             W1 = FieldArrayList(Block, 1)
 
             Dim PickerA1 As New BribeVo.FlagStone(W1, H1, 0, Nothing)
-            _fieldStonesOmega.Add(PickerA1)
+            _standardTiles.Add(PickerA1)
 
         Next
 
@@ -1408,8 +1408,8 @@ Friend Class TileLayout
 
     Public Shared ReadOnly Property StandardTiles As ReadOnlyCollection(Of BribeVo.FlagStone)
         Get
-            If _fieldStonesOmega Is Nothing Then DefineBasicPieces()
-            Return _fieldStonesOmega.AsReadOnly
+            If _standardTiles Is Nothing Then DefineBasicPieces()
+            Return _standardTiles.AsReadOnly
         End Get
     End Property
 
@@ -1444,7 +1444,7 @@ Friend Class TileLayout
     ''' </summary>
     Public Sub New(ByVal Width As Double, ByVal Height As Double, Optional ByVal FlagStoneList As List(Of BribeVo.FlagStone) = Nothing, Optional ByVal Vertical As Boolean = False)
 
-        If _fieldStonesOmega Is Nothing Then DefineBasicPieces()
+        If _standardTiles Is Nothing Then DefineBasicPieces()
 
         FieldWidth = Width
         FieldHeight = Height
@@ -1461,7 +1461,7 @@ Friend Class TileLayout
         SortByDimensions(StoneTypes)
 
         ' These widths are shared by every layout. Constructing another layout replaces the widths
-        ' this one ranks against in ProbeSize_X.
+        ' this one ranks against in FillPocket.
         WidthRankComparer.CommonWidths.Clear()
 
         For Each B As BribeVo.FlagStone In StoneTypes
@@ -1512,9 +1512,9 @@ Friend Class TileLayout
         ' field gives 1,440,000 / 576 = 2500, then 2.5, then 15, so the user must confirm. A 2400
         ' × 2400 field gives 60 and is refused outright. A 480 × 480 field gives 2 and runs
         ' without asking.
-        Dim EstimatedBuoyancy As Integer = CInt(FieldHeight * FieldWidth / 24 / 24 / 1000 * 6)
+        Dim SizeClass As Integer = CInt(FieldHeight * FieldWidth / 24 / 24 / 1000 * 6)
 
-        If EstimatedBuoyancy > 30 Then
+        If SizeClass > 30 Then
 
             System.Windows.Forms.MessageBox.Show(StringTable.GetString31(), My.Application.Info.ProductName, System.Windows.Forms.MessageBoxButtons.OK)
             Cancelled = True
@@ -1522,8 +1522,8 @@ Friend Class TileLayout
 
         End If
 
-        If EstimatedBuoyancy > 3 AndAlso
-            System.Windows.Forms.MessageBox.Show(StringTable.GetString32() & EstimatedBuoyancy.ToString & StringTable.GetString33(), My.Application.Info.ProductName, System.Windows.Forms.MessageBoxButtons.OKCancel) = System.Windows.Forms.DialogResult.Cancel Then
+        If SizeClass > 3 AndAlso
+            System.Windows.Forms.MessageBox.Show(StringTable.GetString32() & SizeClass.ToString & StringTable.GetString33(), My.Application.Info.ProductName, System.Windows.Forms.MessageBoxButtons.OKCancel) = System.Windows.Forms.DialogResult.Cancel Then
 
             Cancelled = True
             Return
@@ -1555,14 +1555,14 @@ Friend Class TileLayout
         ' The key is built once and then returned as is, so later changes to StoneTypes do not
         ' alter it. New calls this before the rotated copies are appended, so the key lists only
         ' the sorted supplied orientations.
-        If sDummyStringF <> StringTable.GetString30() Then Return sDummyStringF
-        sDummyStringF = TypeSetId.ToString
+        If CachedKey <> StringTable.GetString30() Then Return CachedKey
+        CachedKey = TypeSetId.ToString
 
         For Each B As BribeVo.FlagStone In StoneTypes
-            sDummyStringF &= StringTable.GetString35() & B.Height.ToString & StringTable.GetString36() & B.Width.ToString
+            CachedKey &= StringTable.GetString35() & B.Height.ToString & StringTable.GetString36() & B.Width.ToString
         Next
 
-        Return sDummyStringF
+        Return CachedKey
 
     End Function
 
@@ -1572,7 +1572,7 @@ Friend Class TileLayout
         End Get
     End Property
 
-    Public ReadOnly Property Tolerance() As Double
+    Public ReadOnly Property MaxHeight() As Double
         Get
             Return FieldHeight
         End Get
@@ -1671,8 +1671,8 @@ Friend Class TileLayout
                     ' With a 120 field height, a vertical column stops when its bottom is more
                     ' than 120 below the first top. A horizontal column stops when a stone's top
                     ' is.
-                    If Math.Abs(PlacedTiles(0).TopY - FlagStone1.BotY) > Tolerance Then Exit Do
-                ElseIf Math.Abs(PlacedTiles(0).TopY - FlagStone1.TopY) > Tolerance Then
+                    If Math.Abs(PlacedTiles(0).TopY - FlagStone1.BotY) > MaxHeight Then Exit Do
+                ElseIf Math.Abs(PlacedTiles(0).TopY - FlagStone1.TopY) > MaxHeight Then
                     Exit Do
                 End If
 
@@ -1689,9 +1689,9 @@ Friend Class TileLayout
 
         If IsVertical Then AdjustLastStone()
 
-        ' BlindSpot is the column's bottom line, used by TryPlace. This first snapshot is the base
+        ' ColumnBottom is the column's bottom line, used by TryPlace. This first snapshot is the base
         ' that OptimizeLayout never drops.
-        BlindSpot = PlacedStonesInField.Last.BotY
+        ColumnBottom = PlacedStonesInField.Last.BotY
         AddResetPoint(True)
 
     End Sub
@@ -1711,7 +1711,7 @@ Friend Class TileLayout
         Dim Trigger As Boolean
 
         For Each Stone In StoneTypes
-            If Stone.Height < LastStone.Height AndAlso Covered - LastStone.Height + Stone.Height > Tolerance Then
+            If Stone.Height < LastStone.Height AndAlso Covered - LastStone.Height + Stone.Height > MaxHeight Then
                 Dim Smaller As BribeVo.FlagStone = Stone.Clone(Me)
                 Smaller.TopY = LastStone.TopY
                 Trigger = False
@@ -1826,7 +1826,7 @@ Friend Class TileLayout
 
         For Each Layout In Fields.Values
             If SameLayout(Me, Layout) Then
-                If Layout.Tolerance > Tolerance AndAlso Layout.MaxWidth > MaxWidth Then Return Layout
+                If Layout.MaxHeight > MaxHeight AndAlso Layout.MaxWidth > MaxWidth Then Return Layout
                 Return Nothing
             End If
         Next
