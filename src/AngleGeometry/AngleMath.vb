@@ -11,10 +11,10 @@ Module AngleMath
     Public Function SumSignedAngles(CenterPoint As Point3d, vertices As List(Of Point3d)) As Double
         Dim totAngle As Double = 0
         For i As Integer = 0 To vertices.Count - 1
-            Dim p1 As Object = vertices(i)
+            Dim p1 As Point3d = vertices(i)
             ' The last vertex pairs with the first to close the outline.
-            Dim p2 As Object = If(i + 1 = vertices.Count, vertices(0), vertices(i + 1))
-            totAngle += SignedAngle(CenterPoint.GetVectorTo(CType(p1, Point3d)), CenterPoint.GetVectorTo(CType(p2, Point3d)))
+            Dim p2 As Point3d = If(i + 1 = vertices.Count, vertices(0), vertices(i + 1))
+            totAngle += SignedAngle(CenterPoint.GetVectorTo(p1), CenterPoint.GetVectorTo(p2))
         Next
         Return totAngle
     End Function
