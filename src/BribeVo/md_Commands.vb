@@ -26,8 +26,7 @@ Public Class md_Commands
             Dim ListAvail As New System.Collections.Generic.List(Of FlagStone)
             _selectedItems = dlgAvail.SelectItems
             For Each item As Object In _selectedItems
-                Dim tile As FlagStone = TryCast(item, FlagStone)
-                ListAvail.Add(tile)
+                ListAvail.Add(TryCast(item, FlagStone))
             Next
             SelectAvailableTiles = ListAvail
         Else
@@ -87,8 +86,7 @@ Public Class md_Commands
             ThisEditor.WriteMessage(My.Resources.str_nothing2)
         Else
             For Each key As String In counts.Keys
-                Dim i As Integer = counts(key)
-                ThisEditor.WriteMessage(My.Resources.str_Complete & key & My.Resources.str_countKind & i.ToString)
+                ThisEditor.WriteMessage(My.Resources.str_Complete & key & My.Resources.str_countKind & counts(key).ToString)
             Next
         End If
         ThisEditor.WriteMessage(My.Resources.str_StandardTileContrac)
@@ -108,11 +106,11 @@ Public Class md_Commands
     End Function
     Public Shared Function ValidCadVersion(ByVal maxversion As Double) As Boolean
         ValidCadVersion = False
-        Dim H As Object, d As Double
-        H = Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("ACADVER")
+        Dim version As Object, d As Double
+        version = Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("ACADVER")
         ' ACADVER begins with the release number, so the first four characters parse to a value
         ' such as 24.1. A non-numeric start returns False.
-        If H IsNot Nothing AndAlso Double.TryParse(H.ToString.Substring(0, 4), d) Then
+        If version IsNot Nothing AndAlso Double.TryParse(version.ToString.Substring(0, 4), d) Then
             If d <= maxversion Then ValidCadVersion = True
         End If
     End Function
@@ -132,9 +130,8 @@ Public Class md_Commands
                 Exit Sub
             End If
         End With
-        Dim da As New System.Collections.Generic.List(Of FlagStone)
-        da = SelectAvailableTiles()
-        If da IsNot Nothing Then
+        Dim availableTiles As System.Collections.Generic.List(Of FlagStone) = SelectAvailableTiles()
+        If availableTiles IsNot Nothing Then
             Dim Pso As New PromptKeywordOptions(Commons1.str_GetString_defaultFlag)
             Pso.AppendKeywordsToMessage = True
             ' Pressing Enter returns status None and keeps the previous mode. Arbitrary input is
@@ -155,13 +152,13 @@ Public Class md_Commands
                     Exit Sub
                 End If
             End If
-            Dim ab As PromptSelectionResult = SelectClosedPolylines(Commons1.str_GetString_defaultFlag)
-            If ab IsNot Nothing Then
+            Dim outlines As PromptSelectionResult = SelectClosedPolylines(Commons1.str_GetString_defaultFlag)
+            If outlines IsNot Nothing Then
                 If _perPolyline = My.Resources.str_Yes Then
-                    LayoutEach(ab, da)
+                    LayoutEach(outlines, availableTiles)
                     Exit Sub
                 End If
-                LayoutCombined(ab, da)
+                LayoutCombined(outlines, availableTiles)
             End If
         End If
     End Sub
@@ -320,8 +317,8 @@ Public Class md_Commands
         Dim multiLeaderPrim1 As MLeader = New MLeader()
         Dim lNum As Integer = multiLeaderPrim1.AddLeader()
         Dim lineNum As Integer = multiLeaderPrim1.AddLeaderLine(lNum)
-        Dim landingPoint2d As Point3d = AngleGeometry.AngleMath.WeightedMidpoint(Tmp1, Tmp2, 1)
-        landingPoint2d = New Point3d(landingPoint2d.X + PrimText.Height, landingPoint2d.Y, 0)
+        Dim landingPoint As Point3d = AngleGeometry.AngleMath.WeightedMidpoint(Tmp1, Tmp2, 1)
+        landingPoint = New Point3d(landingPoint.X + PrimText.Height, landingPoint.Y, 0)
         ' Called before the overrides below, since it resets these properties to database
         ' defaults.
         multiLeaderPrim1.SetDatabaseDefaults()
@@ -331,10 +328,9 @@ Public Class md_Commands
         multiLeaderPrim1.ArrowSize = 0.0#
         multiLeaderPrim1.ContentType = ContentType.MTextContent
         multiLeaderPrim1.AddFirstVertex(lineNum, Tmp1)
-        multiLeaderPrim1.AddLastVertex(lineNum, landingPoint2d)
+        multiLeaderPrim1.AddLastVertex(lineNum, landingPoint)
         ' The text style is taken from the leader after its defaults are applied.
         PrimText.TextStyleId = multiLeaderPrim1.TextStyleId
-        multiLeaderPrim1.MText = PrimText
         multiLeaderPrim1.MText = PrimText
         multiLeaderPrim1.TextHeight = PrimText.TextHeight
         multiLeaderPrim1.LandingGap = PrimText.TextHeight
