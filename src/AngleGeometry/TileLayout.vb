@@ -40,8 +40,8 @@ Friend Class TileLayout
                 Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(.DisplayForm)
 
                 Dim TryCounter As Integer = 0
-                Dim lastIndexList As List(Of BribeVo.FlagStone) = Nothing
-                Dim lastIndex As Integer = -1
+                Dim BestLibrary As List(Of BribeVo.FlagStone) = Nothing
+                Dim LeastMissing As Integer = -1
                 Dim ReturnCode As Integer
 
                 Dim Mode As SearchMode = SearchMode.Default
@@ -65,11 +65,11 @@ Friend Class TileLayout
                             End If
 
                             Commons1.ThisEditor().WriteMessage(StringTable.GetString15())
-                            ' lastIndexList keeps the library of the attempt with the least
+                            ' BestLibrary keeps the library of the attempt with the least
                             ' missing width so far.
-                            If lastIndex = -1 Or lastIndex > ReturnCode Then
-                                lastIndexList = LastState()
-                                lastIndex = ReturnCode
+                            If LeastMissing = -1 Or LeastMissing > ReturnCode Then
+                                BestLibrary = LastState()
+                                LeastMissing = ReturnCode
                             End If
                             OptimizeLayout()
                             TryCounter += 1
@@ -84,9 +84,9 @@ Friend Class TileLayout
 
                             ' Restores that best attempt unless the library already ends with the
                             ' same stone object.
-                            If lastIndexList IsNot Nothing AndAlso
-                                    lastIndexList.Last() IsNot FieldStones_Lib.Last Then
-                                RestoreLibrary(lastIndexList)
+                            If BestLibrary IsNot Nothing AndAlso
+                                    BestLibrary.Last() IsNot FieldStones_Lib.Last Then
+                                RestoreLibrary(BestLibrary)
                             End If
 
                             If IsVertical And IsOverflow Then
@@ -144,13 +144,13 @@ Friend Class TileLayout
     ''' </summary>
     Private Function LastState() As List(Of BribeVo.FlagStone)
 
-        Dim PrefFieldX As New List(Of BribeVo.FlagStone)
+        Dim Copy As New List(Of BribeVo.FlagStone)
 
-        For Each StoneX In FieldStones_Lib
-            PrefFieldX.Add(StoneX)
+        For Each Stone In FieldStones_Lib
+            Copy.Add(Stone)
         Next
 
-        Return PrefFieldX
+        Return Copy
 
     End Function
 
@@ -158,15 +158,15 @@ Friend Class TileLayout
     ''' Clears the front and every snapshot. AddResetPoint must run before RestoreSnapshot is used
     ''' again, because it reads SnapshotCounts.Last.
     ''' </summary>
-    Private Sub RestoreLibrary(PrefField As List(Of BribeVo.FlagStone))
+    Private Sub RestoreLibrary(Saved As List(Of BribeVo.FlagStone))
 
         FieldStones_Lib.Clear()
         PlacedStonesInField.Clear()
         SnapshotFronts.Clear()
         SnapshotCounts.Clear()
 
-        For Each Block In PrefField
-            FieldStones_Lib.Add(Block)
+        For Each Stone In Saved
+            FieldStones_Lib.Add(Stone)
         Next
 
     End Sub
@@ -382,35 +382,35 @@ Friend Class TileLayout
 
     End Function
 
-    Private Sub CollectNeighbors(FlagStone1 As BribeVo.FlagStone,
-                                 ByRef Local1l As List(Of BribeVo.FlagStone),
-                                 ByRef Local1r As List(Of BribeVo.FlagStone),
-                                 ByRef Local1p As List(Of BribeVo.FlagStone))
+    Private Sub CollectNeighbors(Stone As BribeVo.FlagStone,
+                                 ByRef LeftList As List(Of BribeVo.FlagStone),
+                                 ByRef AboveList As List(Of BribeVo.FlagStone),
+                                 ByRef BelowList As List(Of BribeVo.FlagStone))
 
-        Local1l = New List(Of BribeVo.FlagStone)
-        Local1r = New List(Of BribeVo.FlagStone)
-        Local1p = New List(Of BribeVo.FlagStone)
+        LeftList = New List(Of BribeVo.FlagStone)
+        AboveList = New List(Of BribeVo.FlagStone)
+        BelowList = New List(Of BribeVo.FlagStone)
 
-        For Each CurrentStoneOne In FieldStones_Lib
+        For Each Other In FieldStones_Lib
 
-            If CurrentStoneOne IsNot FlagStone1 Then
+            If Other IsNot Stone Then
 
-                Select Case CurrentStoneOne.GetRelativePositionTo(FlagStone1)
+                Select Case Other.GetRelativePositionTo(Stone)
 
                     Case BribeVo.FlagStone.TileRelativePosition.Ver_TopLeft, BribeVo.FlagStone.TileRelativePosition.Ver_TopRight,
                         BribeVo.FlagStone.TileRelativePosition.VerTop, BribeVo.FlagStone.TileRelativePosition.Ver_TopFit
 
-                        Local1r.Add(CurrentStoneOne)
+                        AboveList.Add(Other)
 
                     Case BribeVo.FlagStone.TileRelativePosition.Ver_BotLeft, BribeVo.FlagStone.TileRelativePosition.Ver_BotRight,
                         BribeVo.FlagStone.TileRelativePosition.VerBot, BribeVo.FlagStone.TileRelativePosition.Ver_BotFit
 
-                        Local1p.Add(CurrentStoneOne)
+                        BelowList.Add(Other)
 
                     Case BribeVo.FlagStone.TileRelativePosition.HorzLeft, BribeVo.FlagStone.TileRelativePosition.Horz_BotLeft,
                         BribeVo.FlagStone.TileRelativePosition.Horz_TopLeft, BribeVo.FlagStone.TileRelativePosition.Horz_LeftFit
 
-                        Local1l.Add(CurrentStoneOne)
+                        LeftList.Add(Other)
 
                 End Select
 
@@ -418,11 +418,11 @@ Friend Class TileLayout
 
         Next
 
-        Local1l.Sort(New TopYComparer)
+        LeftList.Sort(New TopYComparer)
         ' Both lists are sorted by TopX ascending, so First is the leftmost stone. The left list
         ' is sorted by TopY descending.
-        Local1r.Sort(New TopXComparer)
-        Local1p.Sort(New TopXComparer)
+        AboveList.Sort(New TopXComparer)
+        BelowList.Sort(New TopXComparer)
 
     End Sub
 
@@ -705,16 +705,16 @@ Friend Class TileLayout
 
     Private Sub ShuffleList(ByRef NewOptions As List(Of Object))
 
-        Dim PawnCnt As Integer
-        Dim ListItemsX As New List(Of Object)
+        Dim Index As Integer
+        Dim Shuffled As New List(Of Object)
 
         If NewOptions.Count > 3 Then
             Do
-                PawnCnt = Rnd1.Next(0, NewOptions.Count)
-                ListItemsX.Add(NewOptions(PawnCnt))
-                NewOptions.RemoveAt(PawnCnt)
+                Index = Rnd1.Next(0, NewOptions.Count)
+                Shuffled.Add(NewOptions(Index))
+                NewOptions.RemoveAt(Index)
             Loop While NewOptions.Count <> 0
-            NewOptions = ListItemsX
+            NewOptions = Shuffled
         End If
 
     End Sub
@@ -749,13 +749,13 @@ Friend Class TileLayout
         ' Height of the recessed stack, from the top of its first stone to the bottom of its last.
         ' Stones 24 and 18 high give 42, and CollectStacks then looks for stacks such as 24 + 18
         ' or 12 + 12 + 18.
-        Dim NewWidth As Double = Math.Abs(-CandidateOptionsX.Last.BotY + CandidateOptionsX.First.TopY)
+        Dim StackHeight As Double = Math.Abs(-CandidateOptionsX.Last.BotY + CandidateOptionsX.First.TopY)
 
         ' Only an open end of a horizontal layout may take a stack taller than the gap.
         If Not IsVertical AndAlso (LeftNeighbor Is Nothing Or RightNeighbor Is Nothing) Then AllowOver = True
 
         Dim ListW As New List(Of Object)
-        CollectStacks(ListW, NewWidth, AllowOver)
+        CollectStacks(ListW, StackHeight, AllowOver)
 
         If ListW.Count = 0 Then Return False
 
@@ -1261,7 +1261,7 @@ Friend Class TileLayout
     ''' <summary>
     ''' True when the stones form a staircase, meaning every step between neighbours is the same
     ''' diagonal position. A direct stack (VerTop or VerBot) breaks the chain, and steps whose value
-    ''' is 7 or -7 match any direction.
+    ''' is Ver_TopFit or Ver_BotFit match any direction.
     ''' </summary>
     Private Function IsStaircase(ParamArray Stones() As BribeVo.FlagStone) As Boolean
 
@@ -1300,7 +1300,7 @@ Friend Class TileLayout
             Dim OK As Boolean = True
 
             For Each V As BribeVo.FlagStone.TileRelativePosition In ListW
-                If Math.Abs(CInt(V)) <> 7 And V <> B Then OK = False : Exit For
+                If Math.Abs(CInt(V)) <> BribeVo.FlagStone.TileRelativePosition.Ver_TopFit And V <> B Then OK = False : Exit For
             Next
             If OK Then Return True
         Next
@@ -1387,20 +1387,20 @@ Friend Class TileLayout
 
         ' Rows are height, width. The FlagStone constructor takes width first, as the swap in New
         ' shows.
-        Dim FieldArrayList As Integer(,) =
+        Dim Sizes As Integer(,) =
             {{12, 12}, {12, 18}, {12, 24}, {12, 30}, {12, 36}, {18, 18}, {18, 24}, {18, 30}, {18, 36}, {24, 24}, {24, 30}, {24, 36}}
 
         Dim H1 As Integer
         Dim W1 As Integer
 
-        For Block = 0 To FieldArrayList.GetLength(0) - 1
+        For Row = 0 To Sizes.GetLength(0) - 1
 
-            H1 = FieldArrayList(Block, 0)
+            H1 = Sizes(Row, 0)
 
-            W1 = FieldArrayList(Block, 1)
+            W1 = Sizes(Row, 1)
 
-            Dim PickerA1 As New BribeVo.FlagStone(W1, H1, 0, Nothing)
-            _standardTiles.Add(PickerA1)
+            Dim Tile As New BribeVo.FlagStone(W1, H1, 0, Nothing)
+            _standardTiles.Add(Tile)
 
         Next
 
@@ -1474,21 +1474,21 @@ Friend Class TileLayout
 
         Call ComputeKey()
 
-        Dim Stones2A As New List(Of BribeVo.FlagStone)
+        Dim Rotated As New List(Of BribeVo.FlagStone)
 
         For Each FS As BribeVo.FlagStone In StoneTypes
 
             If FS.Width <> FS.Height Then
 
-                Dim FSA As New BribeVo.FlagStone(FS.Height, FS.Width, FS.TypeSet, Nothing)
-                FSA._origin = FS._origin
-                Stones2A.Add(FSA)
+                Dim Turned As New BribeVo.FlagStone(FS.Height, FS.Width, FS.TypeSet, Nothing)
+                Turned._origin = FS._origin
+                Rotated.Add(Turned)
 
             End If
 
         Next
 
-        For Each FS As BribeVo.FlagStone In Stones2A
+        For Each FS As BribeVo.FlagStone In Rotated
 
             StoneTypes.Add(FS)
 
@@ -1629,28 +1629,28 @@ Friend Class TileLayout
 
                 FlagStone1.TopY = lastpoint.BotY
 
-                ' Offsets step by 6 from -12. Xq = 12 \ 6 = 2 and Next(0, 2) yields 0 or 1, so
+                ' Offsets step by 6 from -12. OffsetCount = 12 \ 6 = 2 and Next(0, 2) yields 0 or 1, so
                 ' TopX is -12 or -6. Each offset is tried once; when both fail, the column ends
                 ' with a message.
-                Dim XTop As Double = -12
-                Dim Xq As Integer = CInt(-XTop \ 6)
-                Dim XDummy As Integer
-                Dim XRelevant As New List(Of Integer)
+                Dim FirstOffset As Double = -12
+                Dim OffsetCount As Integer = CInt(-FirstOffset \ BribeVo.FlagStone.minStaggerDist)
+                Dim OffsetIndex As Integer
+                Dim TriedOffsets As New List(Of Integer)
                 Dim rndA As New Random
 
                 Do
-                    XDummy = rndA.Next(0, Xq)
-                    If Not XRelevant.Contains(XDummy) Then
+                    OffsetIndex = rndA.Next(0, OffsetCount)
+                    If Not TriedOffsets.Contains(OffsetIndex) Then
 
-                        FlagStone1.TopX = XTop + XDummy * 6
+                        FlagStone1.TopX = FirstOffset + OffsetIndex * BribeVo.FlagStone.minStaggerDist
 
                         Trigger = False
                         Ok = TryPlace(FlagStone1, Nothing, False, Trigger)
 
                         If Ok Then Exit Do
 
-                        XRelevant.Add(XDummy)
-                        If XRelevant.Count = Xq Then
+                        TriedOffsets.Add(OffsetIndex)
+                        If TriedOffsets.Count = OffsetCount Then
                             BribeVo.md_Commands.MessageBoxShow(StringTable.GetString37())
                             Exit Do
                         End If
