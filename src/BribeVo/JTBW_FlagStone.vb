@@ -122,14 +122,14 @@ Public Class FlagStone
             Size = _size
         End Get
     End Property
-    Friend Sub New(ByVal NewWidth As Double, ByVal NewHeight As Double, ByVal NewTypeSet As Integer, ByVal NewTileSet As AngleGeometry.TileLayout)
+    Friend Sub New(ByVal NewWidth As Double, ByVal NewHeight As Double, ByVal NewTypeSet As Integer, ByVal NewLayout As AngleGeometry.TileLayout)
         ' Size is the key for the tile counts, so tiles built with the same width and height share
         ' one count.
         _size = StringData.StringTable.GetString39() & NewWidth.ToString() & StringData.StringTable.GetString36() & NewHeight.ToString()
         _height = NewHeight
         _width = NewWidth
         TypeSet = NewTypeSet
-        _layout = NewTileSet
+        _layout = NewLayout
     End Sub
     ''' <summary>
     ''' Copies neither position, layout, colour nor _origin.
@@ -144,13 +144,13 @@ Public Class FlagStone
     ''' Copies size, type, position and colour. _origin always points to the first tile of a clone
     ''' chain, so clones of clones share one root.
     ''' </summary>
-    Friend Function Clone(Optional ByVal NewTileSet As AngleGeometry.TileLayout = Nothing) As FlagStone
-        If NewTileSet Is Nothing Then
-            NewTileSet = GetLayout
+    Friend Function Clone(Optional ByVal NewLayout As AngleGeometry.TileLayout = Nothing) As FlagStone
+        If NewLayout Is Nothing Then
+            NewLayout = GetLayout
         End If
         ' Size is rebuilt from the rounded Width and Height, so it can differ from this tile's
         ' label when the constructor got more than four decimals.
-        Dim TempNewTile As New FlagStone(Width, Height, TypeSet, NewTileSet)
+        Dim TempNewTile As New FlagStone(Width, Height, TypeSet, NewLayout)
         TempNewTile.TopX = TopX
         TempNewTile.TopY = TopY
         TempNewTile.ColorCode = ColorCode
